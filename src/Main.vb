@@ -9,7 +9,7 @@ Imports poseidon
 Module Main
 
         'GLOBAL context configs
-    Private uncrustifyDirectory As String = My.Application.Info.DirectoryPath & "\Data\Packages\Bin\uncrustify\"
+    Private uncrustifyDirectory As String = (My.Application.Info.DirectoryPath & "\Data\Packages\Bin\uncrustify\").Replace("\"c, IO.Path.DirectorySeparatorChar)
     Private uncrustifyExe As String = "uncrustify.exe"
     Private uncrustifyExePath As String = uncrustifyDirectory & uncrustifyExe
     Private exeFile As String = My.Application.Info.DirectoryPath & "\" & My.Application.Info.AssemblyName & ".exe"
@@ -38,6 +38,7 @@ Module Main
         Private logDirectory As String = tempDirecoty & "\TM4"
 
     Private fileList() As String = {}
+    Private fileConfig As New Dictionary(Of String, String)
 
     Public Sub Main()
         ' The log directory must exist before logFile is appended to.
@@ -85,6 +86,7 @@ Module Main
                     End If
 
                     diag.write("config selected: " & uncrustifyConfig, "INFO", False)
+                    fileConfig(stQ.ToString) = uncrustifyConfig
                 End If
 
                 If BypassFileType = True Then
@@ -138,10 +140,9 @@ Module Main
             diag.write("Exit " & My.Application.Info.AssemblyName, "SYSTEM", False)
         Else
 
-            ' All files are formatted with the single uncrustifyConfig left by the last argument,
-            ' not the one picked for each file. So "a.cpp b.sqf" formats both with
-            ' BI_f_script.cfg.
+            ' Each file is formatted with the config selected for it.
             For Each fileA As String In fileList
+                uncrustifyConfig = fileConfig(fileA)
                 If argBackup = True Then     'Backup source
                     ' Copied before uncrustify rewrites the file in place. An existing ".raw" copy
                     ' is replaced, not appended to.
@@ -156,7 +157,7 @@ Module Main
                 diag.write(fileA & " [WIP]", "SYSTEM", False)
                 ' Input and output are the same path, so the source is overwritten. The config is
                 ' read from uncrustifyDirectory, not from configPath.
-                programUncrustify.StartInfo.Arguments = " -c """ & uncrustifyDirectory & uncrustifyConfig & """ -f """ & fileA & """ -o """ & fileA & """"
+                programUncrustify.StartInfo.Arguments = " -c """ & uncrustifyDirectory & uncrustifyConfig & """ -f """ & theFileInfo.FullName & """ -o """ & theFileInfo.FullName & """"
                 programUncrustify.StartInfo.WorkingDirectory = uncrustifyDirectory
                 programUncrustify.StartInfo.UseShellExecute = False
                 programUncrustify.StartInfo.RedirectStandardOutput = True
@@ -183,8 +184,12 @@ Module Main
                     My.Computer.FileSystem.WriteAllText(logFile, uncrustifyOutput, True)
                 End If
                 ' Opens the formatted file with whatever program the shell associates with its
-                ' extension.
-                Process.Start(fileA)
+                ' extension: through xdg-open on Unix.
+                If Environment.OSVersion.Platform = PlatformID.Unix Then
+                    Process.Start("xdg-open", """" & fileA & """")
+                Else
+                    Process.Start(fileA)
+                End If
             Next
 
             If silent = False Then
