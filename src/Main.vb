@@ -124,6 +124,8 @@ Module Main
                     silent = True
                 ElseIf stQ.ToString.ToLower = "-logoutput" Then
                     silent = True
+                ElseIf stQ.ToString.ToLower = "-info" Then
+                    showInfo()
                 ElseIf stQ.IndexOf("-c:") >= 0 Then
                     Dim w As Array = stQ.ToString.ToLower.Split(New Char() {":"c})
                     MsgBox(stQ.ToString)
@@ -229,6 +231,6 @@ Module Main
         Console.ReadKey()
     End Sub
     Sub showInfo()
-        Form.ActiveForm.Activate()
+        My.Forms.infoBox.ShowDialog()
     End Sub
 End Module

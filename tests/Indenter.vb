@@ -28,9 +28,13 @@ Public Class Indenter
 
     ''' <summary>Runs the program to its end and returns its exit code; Output holds what it printed.</summary>
     Public Function Run(ParamArray args As String()) As Integer
-        Dim p = Start(args)
-        Output = p.StandardOutput.ReadToEnd()
+        Return Finish(Start(args))
+    End Function
+
+    ''' <summary>Waits a minute at most for the program to end and returns its exit code; Output holds what it printed.</summary>
+    Public Function Finish(p As Process) As Integer
         If Not p.WaitForExit(60000) Then p.Kill(True)
+        Output = p.StandardOutput.ReadToEnd()
         Return p.ExitCode
     End Function
 
