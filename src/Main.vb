@@ -59,10 +59,6 @@ Module Main
         showHelp()
     End Sub
     Sub hasOptions()
-        ' Runs before the arguments are read, so noLogs still holds its default here. -nologs only
-        ' affects the log file append further down.
-        startLog()
-
         For Each stQ As String In My.Application.CommandLineArgs
             argList += stQ.ToString
             diag.write(stQ.ToString, "INFO", False)
@@ -110,7 +106,7 @@ Module Main
 
                 ElseIf stQ.ToString.ToLower = "-help" Or stQ.ToString.ToLower = "-h" Then
                         showHelp()
-                    ElseIf stQ.ToString.ToLower = "-nologs" Or stQ.ToString.ToLower = "-silent" Then
+                    ElseIf stQ.ToString.ToLower = "-nologs" Then
                         noLogs = True
                 ElseIf stQ.ToString.ToLower = "-script" Then
                     BypassFileType = True
@@ -123,7 +119,7 @@ Module Main
                 ElseIf stQ.ToString.ToLower = "-silent" Or stQ.ToString.ToLower = "-s" Then
                     silent = True
                 ElseIf stQ.ToString.ToLower = "-logoutput" Then
-                    silent = True
+                    logOutput = True
                 ElseIf stQ.ToString.ToLower = "-info" Then
                     showInfo()
                 ElseIf stQ.IndexOf("-c:") >= 0 Then
@@ -136,6 +132,8 @@ Module Main
                 End If
             End If
         Next
+        ' Runs once the arguments are read, so -nologs turns the banner and debug output off.
+        startLog()
 
         If fileList.Count = 0 Then
             diag.write("No file to indent", "WARNING", False)
@@ -148,7 +146,7 @@ Module Main
                 If argBackup = True Then     'Backup source
                     ' Copied before uncrustify rewrites the file in place. An existing ".raw" copy
                     ' is replaced, not appended to.
-                    My.Computer.FileSystem.WriteAllText(fileA & ".raw", My.Computer.FileSystem.ReadAllText(fileA), False)
+                    My.Computer.FileSystem.CopyFile(fileA, fileA & ".raw", True)
                 End If
 
                 diag.write("config := " & uncrustifyConfig & " file := """ & fileA & """ output := """ & fileA & """", "SYSTEM", False)
@@ -168,6 +166,7 @@ Module Main
                 programUncrustify.WaitForExit()
 
                 Dim uncrustifyOutput As String = programUncrustify.StandardOutput.ReadToEnd().ToString
+                programUncrustify.Dispose()
                 diag.write(uncrustifyOutput, "", False)
                 diag.write(theFileInfo.Name & ":", "INFO", False)
                 ' The md5 side file is read into the log before it is deleted; reversing the two
@@ -188,9 +187,9 @@ Module Main
                 ' Opens the formatted file with whatever program the shell associates with its
                 ' extension: through xdg-open on Unix.
                 If Environment.OSVersion.Platform = PlatformID.Unix Then
-                    Process.Start("xdg-open", """" & fileA & """")
+                    Process.Start("xdg-open", """" & fileA & """")?.Dispose()
                 Else
-                    Process.Start(fileA)
+                    Process.Start(fileA)?.Dispose()
                 End If
             Next
 
