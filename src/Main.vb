@@ -33,7 +33,7 @@ Module Main
     Private uncrustifyConfig As String = "BI_f_script.cfg"
     Private silent As Boolean = False
     Private logOutput As Boolean = False
-    Dim tempDirecoty As String = My.Computer.FileSystem.SpecialDirectories.Temp.ToString()
+    Dim tempDirecoty As String = My.Computer.FileSystem.SpecialDirectories.Temp
         Private logFile As String = tempDirecoty & "\TM4\" & "TM4_indenter_stdout.rpt"
         Private logDirectory As String = tempDirecoty & "\TM4"
 
@@ -60,14 +60,14 @@ Module Main
     End Sub
     Sub hasOptions()
         For Each stQ As String In My.Application.CommandLineArgs
-            argList += stQ.ToString
-            diag.write(stQ.ToString, "INFO", False)
+            argList += stQ
+            diag.write(stQ, "INFO", False)
             ' Reset for every argument, so setting it in the option branches does not carry over
             ' to the next file argument.
             Dim BypassFileType As Boolean = False
-            If My.Computer.FileSystem.FileExists(stQ.ToString) = True Then
+            If My.Computer.FileSystem.FileExists(stQ) = True Then
                 Dim fInfo As IO.FileInfo
-                fInfo = New IO.FileInfo(stQ.ToString)
+                fInfo = New IO.FileInfo(stQ)
 
                 If BypassFileType = False Then
                     ' And binds tighter than Or, so only the ".h" test is paired with the flag
@@ -82,7 +82,7 @@ Module Main
                     End If
 
                     diag.write("config selected: " & uncrustifyConfig, "INFO", False)
-                    fileConfig(stQ.ToString) = uncrustifyConfig
+                    fileConfig(stQ) = uncrustifyConfig
                 End If
 
                 If BypassFileType = True Then
@@ -91,40 +91,40 @@ Module Main
                     If (fInfo.Extension = ".cpp" Or fInfo.Extension = ".hpp" Or fInfo.Extension = ".cfg" Or fInfo.Extension = ".h") AndAlso uncrustifyConfig = "BI_f_cpp.cfg" Then
                         ' Grows by one per accepted file, keeping the order of the command line.
                         Array.Resize(fileList, fileList.Length + 1)
-                        fileList(fileList.Length - 1) = stQ.ToString()
+                        fileList(fileList.Length - 1) = stQ
                     End If
 
                     If fInfo.Extension = ".sqf" AndAlso uncrustifyConfig = "BI_f_script.cfg" Then
                         Array.Resize(fileList, fileList.Length + 1)
-                        fileList(fileList.Length - 1) = stQ.ToString()
+                        fileList(fileList.Length - 1) = stQ
                     End If
                 End If
             Else
 
-                If stQ.ToString.ToLower = "-nobackup" Then
+                If stQ.ToLower = "-nobackup" Then
                     argBackup = False
 
-                ElseIf stQ.ToString.ToLower = "-help" Or stQ.ToString.ToLower = "-h" Then
+                ElseIf stQ.ToLower = "-help" Or stQ.ToLower = "-h" Then
                         showHelp()
-                    ElseIf stQ.ToString.ToLower = "-nologs" Then
+                    ElseIf stQ.ToLower = "-nologs" Then
                         noLogs = True
-                ElseIf stQ.ToString.ToLower = "-script" Then
+                ElseIf stQ.ToLower = "-script" Then
                     BypassFileType = True
                     uncrustifyConfig = "BI_f_script.cfg"
 
-                ElseIf stQ.ToString.ToLower = "config" Then
+                ElseIf stQ.ToLower = "config" Then
                     BypassFileType = True
                     uncrustifyConfig = "BI_f_cpp.cfg"
 
-                ElseIf stQ.ToString.ToLower = "-silent" Or stQ.ToString.ToLower = "-s" Then
+                ElseIf stQ.ToLower = "-silent" Or stQ.ToLower = "-s" Then
                     silent = True
-                ElseIf stQ.ToString.ToLower = "-logoutput" Then
+                ElseIf stQ.ToLower = "-logoutput" Then
                     logOutput = True
-                ElseIf stQ.ToString.ToLower = "-info" Then
+                ElseIf stQ.ToLower = "-info" Then
                     showInfo()
                 ElseIf stQ.IndexOf("-c:") >= 0 Then
-                    Dim w As Array = stQ.ToString.ToLower.Split(New Char() {":"c})
-                    MsgBox(stQ.ToString)
+                    Dim w As Array = stQ.ToLower.Split(New Char() {":"c})
+                    MsgBox(stQ)
                     MsgBox(w.ToString)
 
                 Else
@@ -150,7 +150,7 @@ Module Main
                 End If
 
                 diag.write("config := " & uncrustifyConfig & " file := """ & fileA & """ output := """ & fileA & """", "SYSTEM", False)
-                Dim theFileInfo As IO.FileInfo = New IO.FileInfo(fileA.ToString)
+                Dim theFileInfo As IO.FileInfo = New IO.FileInfo(fileA)
                 Dim programUncrustify As New Process
                 programUncrustify.StartInfo.FileName = uncrustifyExePath
                 diag.write(" DO NOT STOP / EXIT [WARNING]", "WARNING", False)
@@ -165,7 +165,7 @@ Module Main
                 diag.write(fileA & " [OK]", "SYSTEM", False)
                 programUncrustify.WaitForExit()
 
-                Dim uncrustifyOutput As String = programUncrustify.StandardOutput.ReadToEnd().ToString
+                Dim uncrustifyOutput As String = programUncrustify.StandardOutput.ReadToEnd()
                 programUncrustify.Dispose()
                 diag.write(uncrustifyOutput, "", False)
                 diag.write(theFileInfo.Name & ":", "INFO", False)
