@@ -59,15 +59,15 @@ Module Main
         showHelp()
     End Sub
     Sub hasOptions()
-        For Each stQ As String In My.Application.CommandLineArgs
-            argList += stQ
-            diag.write(stQ, "INFO", False)
+        For Each argument As String In My.Application.CommandLineArgs
+            argList += argument
+            diag.write(argument, "INFO", False)
             ' Reset for every argument, so setting it in the option branches does not carry over
             ' to the next file argument.
             Dim BypassFileType As Boolean = False
-            If My.Computer.FileSystem.FileExists(stQ) = True Then
+            If My.Computer.FileSystem.FileExists(argument) = True Then
                 Dim fInfo As IO.FileInfo
-                fInfo = New IO.FileInfo(stQ)
+                fInfo = New IO.FileInfo(argument)
 
                 If BypassFileType = False Then
                     ' And binds tighter than Or, so only the ".h" test is paired with the flag
@@ -82,7 +82,7 @@ Module Main
                     End If
 
                     diag.write("config selected: " & uncrustifyConfig, "INFO", False)
-                    fileConfig(stQ) = uncrustifyConfig
+                    fileConfig(argument) = uncrustifyConfig
                 End If
 
                 If BypassFileType = True Then
@@ -91,41 +91,41 @@ Module Main
                     If (fInfo.Extension = ".cpp" Or fInfo.Extension = ".hpp" Or fInfo.Extension = ".cfg" Or fInfo.Extension = ".h") AndAlso uncrustifyConfig = "BI_f_cpp.cfg" Then
                         ' Grows by one per accepted file, keeping the order of the command line.
                         Array.Resize(fileList, fileList.Length + 1)
-                        fileList(fileList.Length - 1) = stQ
+                        fileList(fileList.Length - 1) = argument
                     End If
 
                     If fInfo.Extension = ".sqf" AndAlso uncrustifyConfig = "BI_f_script.cfg" Then
                         Array.Resize(fileList, fileList.Length + 1)
-                        fileList(fileList.Length - 1) = stQ
+                        fileList(fileList.Length - 1) = argument
                     End If
                 End If
             Else
 
-                If stQ.ToLower = "-nobackup" Then
+                If argument.ToLower = "-nobackup" Then
                     argBackup = False
 
-                ElseIf stQ.ToLower = "-help" Or stQ.ToLower = "-h" Then
+                ElseIf argument.ToLower = "-help" Or argument.ToLower = "-h" Then
                         showHelp()
-                    ElseIf stQ.ToLower = "-nologs" Then
+                    ElseIf argument.ToLower = "-nologs" Then
                         noLogs = True
-                ElseIf stQ.ToLower = "-script" Then
+                ElseIf argument.ToLower = "-script" Then
                     BypassFileType = True
                     uncrustifyConfig = "BI_f_script.cfg"
 
-                ElseIf stQ.ToLower = "config" Then
+                ElseIf argument.ToLower = "config" Then
                     BypassFileType = True
                     uncrustifyConfig = "BI_f_cpp.cfg"
 
-                ElseIf stQ.ToLower = "-silent" Or stQ.ToLower = "-s" Then
+                ElseIf argument.ToLower = "-silent" Or argument.ToLower = "-s" Then
                     silent = True
-                ElseIf stQ.ToLower = "-logoutput" Then
+                ElseIf argument.ToLower = "-logoutput" Then
                     logOutput = True
-                ElseIf stQ.ToLower = "-info" Then
+                ElseIf argument.ToLower = "-info" Then
                     showInfo()
-                ElseIf stQ.IndexOf("-c:") >= 0 Then
-                    Dim w As Array = stQ.ToLower.Split(New Char() {":"c})
-                    MsgBox(stQ)
-                    MsgBox(w.ToString)
+                ElseIf argument.IndexOf("-c:") >= 0 Then
+                    Dim optionParts As Array = argument.ToLower.Split(New Char() {":"c})
+                    MsgBox(argument)
+                    MsgBox(optionParts.ToString)
 
                 Else
 
