@@ -33,17 +33,17 @@ Module Main
     Private uncrustifyConfig As String = "BI_f_script.cfg"
     Private silent As Boolean = False
     Private logOutput As Boolean = False
-    Dim tempDirecoty As String = My.Computer.FileSystem.SpecialDirectories.Temp
-        Private logFile As String = tempDirecoty & "\TM4\" & "TM4_indenter_stdout.rpt"
-        Private logDirectory As String = tempDirecoty & "\TM4"
+    Dim tempDirectory As String = My.Computer.FileSystem.SpecialDirectories.Temp
+        Private logFile As String = tempDirectory & "\TM4\" & "TM4_indenter_stdout.rpt"
+        Private logDirectory As String = tempDirectory & "\TM4"
 
     Private fileList() As String = {}
     Private fileConfig As New Dictionary(Of String, String)
 
     Public Sub Main()
         ' The log directory must exist before logFile is appended to.
-        If (Not My.Computer.FileSystem.DirectoryExists(tempDirecoty & "\TM4")) Then
-            My.Computer.FileSystem.CreateDirectory(tempDirecoty & "\TM4")
+        If (Not My.Computer.FileSystem.DirectoryExists(tempDirectory & "\TM4")) Then
+            My.Computer.FileSystem.CreateDirectory(tempDirectory & "\TM4")
         End If
         poseidon.env.vars.trivialDebug = True
 
