@@ -42,8 +42,8 @@ Module Main
 
     Public Sub Main()
         ' The log directory must exist before logFile is appended to.
-        If (Not My.Computer.FileSystem.DirectoryExists(tempDirectory & "\TM4")) Then
-            My.Computer.FileSystem.CreateDirectory(tempDirectory & "\TM4")
+        If (Not My.Computer.FileSystem.DirectoryExists(logDirectory)) Then
+            My.Computer.FileSystem.CreateDirectory(logDirectory)
         End If
         poseidon.env.vars.trivialDebug = True
 
