@@ -33,7 +33,7 @@ Public Class Indenter
 
     ''' <summary>Waits a minute at most for the program to end and returns its exit code; Output holds what it printed.</summary>
     Public Function Finish(p As Process) As Integer
-        If Not p.WaitForExit(60000) Then p.Kill(True)
+        If Not p.WaitForExit(60000) Then p.Kill(True) : p.WaitForExit()
         Output = p.StandardOutput.ReadToEnd()
         Return p.ExitCode
     End Function

@@ -10,10 +10,10 @@ Public Class InfoBoxTests
         Return text
     End Function
 
-    ''' <summary>The first window whose name matches title, other than one already answered; waits 30 s at most.</summary>
+    ''' <summary>The first mapped window whose name matches title, other than one already answered; waits 30 s at most.</summary>
     Shared Function WindowNamed(title As String, Optional answered As String = "") As String
         For i = 1 To 300
-            Dim found = Xdotool("search", "--name", title).Split(vbLf).FirstOrDefault(Function(w) w <> "" AndAlso w <> answered)
+            Dim found = Xdotool("search", "--onlyvisible", "--name", title).Split(vbLf).FirstOrDefault(Function(w) w <> "" AndAlso w <> answered)
             If found IsNot Nothing Then Return found
             Threading.Thread.Sleep(100)
         Next
